@@ -10,6 +10,23 @@ Imports System.Security.AccessControl
 Imports System.Text
 Imports System.Threading
 
+<Assembly: log4net.Config.XmlConfigurator(Watch:=True)> 
+
+''' <summary>
+''' Main passes this value to Environment.Exit as the process exit code. InternalError is
+''' &amp;HCA, which is 202.
+''' </summary>
+Public Enum ExitCodesEnum
+    Success = 0
+    ScriptValidationError = 4
+    ScriptExecutionError = 8
+    LoadError = 101
+    CommandLineError = 201
+    InvalidSyntax = CommandLineError
+    InternalError = &HCA
+    UnhandledException = InternalError
+End Enum
+
 Module Module1
     Private ReadOnly log As ILog = LogManager.GetLogger(System.Reflection.MethodBase.GetCurrentMethod().DeclaringType)
 
@@ -33,6 +50,7 @@ Module Module1
     <STAThread()> _
     Public Function Main(args() As String) As Integer
         Try
+            RemoveLogFile()
             Dim currentDomain As AppDomain = AppDomain.CurrentDomain
             AddHandler currentDomain.UnhandledException, AddressOf ExceptionHandler
             AddHandler Windows.Forms.Application.ThreadException, AddressOf ThreadExceptionHandler
@@ -63,6 +81,11 @@ Module Module1
             If Not ValidateArgs() Then
                 log.Error("Command-line validation failed")
                 Return CInt(ExitCodesEnum.InvalidSyntax)
+            End If
+            ' This blocks on a message box before any work starts, which leaves time to attach
+            ' a debugger.
+            If options.Debug Then
+                MsgBox("Attach debugger?", MsgBoxStyle.YesNo, My.Application.Info.ProductName)
             End If
             ' Any non-zero length counts as True. With no session ID, JobSupport stays Nothing and
             ' every report to the job log becomes a no-op.
@@ -106,6 +129,7 @@ Module Module1
             If parser.SpecialProcessingPerformed Then
                 ' Do not call base processing, as one of the special cases (probably /? for help) took place.
                 '   This means that we should NOT proceed with our program's execution.
+                Console.WriteLine(parser.GetUsageHelp())
                 Return False
             ElseIf ok Then
                 ' Continue processing arguments.
@@ -185,6 +209,7 @@ Module Module1
                 ' kept in logFileName.
                 fa.File = fa.File.Replace("%processID", System.Diagnostics.Process.GetCurrentProcess().Id.ToString("00000"))
                 logFileName = fa.File
+                fa.ActivateOptions()
             End If
         Next
     End Sub
