@@ -75,7 +75,7 @@ Public Class AddinHost
         Dim stream As New FileStream(fileName, FileMode.Open)
         Dim fileLength As Integer = CInt(stream.Length)
 
-        ReDim fileData(fileLength)
+        ReDim fileData(fileLength - 1)
 
         stream.Read(fileData, 0, fileLength)
 
