@@ -1,0 +1,4 @@
+public static class Script
+{
+    public static object Main() { return "Hello from " + System.Environment.MachineName; }
+}
