@@ -13,7 +13,7 @@ Imports System.Threading
 <Assembly: log4net.Config.XmlConfigurator(Watch:=True)> 
 
 ''' <summary>
-''' Main passes this value to Environment.Exit as the process exit code. InternalError is
+''' Main returns this value as the process exit code. InternalError is
 ''' &amp;HCA, which is 202.
 ''' </summary>
 Public Enum ExitCodesEnum

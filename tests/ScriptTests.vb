@@ -15,6 +15,7 @@ Public Class ScriptTests
         Dim session As String = Host.WriteFile("session.xml", "<session jobID=""J1"" stepNumber=""2""><script oid=""S1"" description=""Sum"" language=""CSharp"">" & Host.CSharpScript("return 6 * 7;") & "</script></session>")
         Dim run As Host.Run = Host.Start("/action=runscript /session=" & session & " /id=S1 /logresult")
         Assert.Equal(0, run.ExitCode)
+        Assert.Contains("Failed to get session from ROT", run.Log)
         Assert.Contains("Job ID: J1", run.Log)
         Assert.Contains("Step Number: 2", run.Log)
         Assert.Contains("100975" & vbTab & "Result from script: ""42""", Host.JobLog(session))
