@@ -97,7 +97,6 @@ Namespace Global.ArcanaDevelopment.CommandLineParser
         ''' or when a help token stopped the parse.
         ''' </summary>
         Public Function Parse() As Boolean
-            Messages.Clear()
             Dim given As New List(Of Switch)
             Dim flag As New Regex("^" & If(RequireStarterCharacter, "[/-]", "[/-]?") & If(AllowMultiCharacterFlags, "([^=:]+)", "([^=:])") & "(?:[=:](.*))?$", RegexOptions.Singleline)
 

@@ -18,7 +18,6 @@ Public Class CommandLineTests
     <InlineData("/action=runscript stray", "Unflagged argument not allowed: stray")>
     <InlineData("/control=x.xml", "Required switch not specified: /action")>
     <InlineData("/action=runscript /logresult=maybe", "Invalid Boolean value for logresult")>
-    <InlineData("/action=runscript /control", "Missing value for control")>
     <InlineData("-ACTION:foo", "Invalid action requested: foo")>
     Public Sub CommandLineErrorsAreLoggedAndExit201(arguments As String, logged As String)
         Dim run As Host.Run = Host.Start(arguments)

@@ -7,10 +7,10 @@ Imports Xunit
 
 Public Class TaskTests
 
-    Private Shared Function WriteSession(taskType As String) As String
+    Private Shared Function WriteSession(taskType As String, Optional definition As String = "data.bin") As String
         Return Host.WriteFile("session.xml", "<session jobID=""J7"" stepNumber=""3"">" &
             "<script oid=""S1"" language=""CSharp"">" & Host.CSharpScript("return 1;") & "</script>" &
-            "<task oid=""T1"" description=""Copy"" type=""" & taskType & """><definition>data.bin</definition>" &
+            "<task oid=""T1"" description=""Copy"" type=""" & taskType & """><definition>" & definition & "</definition>" &
             "<reference oid=""S1""/><reference oid=""R2""/></task></session>")
     End Function
 
@@ -39,14 +39,13 @@ Public Class TaskTests
     ''' </summary>
     <Fact>
     Public Sub RunTaskHandsTheExecutorsOutcomeToTheSession()
-        Dim session As String = WriteSession("adtjobhost.tests.CopyBroker, adtjobhost.tests")
-        Dim data As String = Path.Combine(Path.GetDirectoryName(session), "data.bin")
-        File.WriteAllBytes(data, {1, 2, 3})
+        Dim data As String = Host.WriteFile("data.bin", "abc")
+        Dim session As String = WriteSession("adtjobhost.tests.CopyBroker, adtjobhost.tests", data)
         Dim support As IJobSupport = New EngineClass().GetJobSupport(session)
         Dim task As ICustomTask = CType(support.GetObject("T1"), ICustomTask)
         Dim broker As New CopyBroker
         Dim addinHost As New AddinHost(support, 39, task.ReferencedObjects)
-        Dim executor As CustomTaskExecutor = broker.CreateExecutor(addinHost, broker.CreateInstance(Path.Combine(Path.GetDirectoryName(session), task.TaskDefinition)))
+        Dim executor As CustomTaskExecutor = broker.CreateExecutor(addinHost, broker.CreateInstance(task.TaskDefinition))
         Dim runner As New TaskRunner(support)
         GetType(TaskRunner).GetProperty("executor", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(runner, executor)
 
@@ -55,7 +54,7 @@ Public Class TaskTests
         Dim jobLog As String = Host.JobLog(session)
         Assert.Contains("LogMessage" & vbTab & "mtInfo" & vbTab & "39" & vbTab & "1" & vbTab & "Copying J7", jobLog)
         Assert.Contains("CaptureFileData" & vbTab & "data.bin" & vbTab & data & vbTab & "3", jobLog)
-        Assert.Equal(New Byte() {1, 2, 3}, File.ReadAllBytes(session & ".files/data.bin"))
+        Assert.Equal(File.ReadAllBytes(data), File.ReadAllBytes(session & ".files/data.bin"))
         Assert.Contains("CaptureFileData" & vbTab & "copy.bin" & vbTab & data & vbTab & "3", jobLog)
         Assert.Contains("DoActions" & vbTab & "evtTaskSucceeded" & vbTab & vbTab & "ok" & vbTab & "copied", jobLog)
         Assert.Contains("DoActions" & vbTab & "evtCustom" & vbTab & "CopyDone" & vbTab & vbTab & "custom", jobLog)
