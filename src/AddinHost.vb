@@ -72,12 +72,13 @@ Public Class AddinHost
         If jobSupport Is Nothing Then Return
 
         Dim fileData() As Byte
-        Dim stream As New FileStream(fileName, FileMode.Open)
-        Dim fileLength As Integer = CInt(stream.Length)
+        Using stream As New FileStream(fileName, FileMode.Open, FileAccess.Read)
+            Dim fileLength As Integer = CInt(stream.Length)
 
-        ReDim fileData(fileLength - 1)
+            ReDim fileData(fileLength - 1)
 
-        stream.Read(fileData, 0, fileLength)
+            stream.Read(fileData, 0, fileLength)
+        End Using
 
         ' Only the bare file name is recorded as the name. GetFullPath resolves a relative path
         ' against the current directory, which Main sets to the program folder.

@@ -55,6 +55,7 @@ Public Class TaskTests
         Assert.Contains("LogMessage" & vbTab & "mtInfo" & vbTab & "39" & vbTab & "1" & vbTab & "Copying J7", jobLog)
         Assert.Contains("CaptureFileData" & vbTab & "data.bin" & vbTab & data & vbTab & "3", jobLog)
         Assert.Equal(File.ReadAllBytes(data), File.ReadAllBytes(session & ".files/data.bin"))
+        File.WriteAllText(data, "the capture left it closed")
         Assert.Contains("CaptureFileData" & vbTab & "copy.bin" & vbTab & data & vbTab & "3", jobLog)
         Assert.Contains("DoActions" & vbTab & "evtTaskSucceeded" & vbTab & vbTab & "ok" & vbTab & "copied", jobLog)
         Assert.Contains("DoActions" & vbTab & "evtCustom" & vbTab & "CopyDone" & vbTab & vbTab & "custom", jobLog)
