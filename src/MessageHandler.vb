@@ -22,6 +22,8 @@ Public Class MessageHandler
             messageHandler = parent
             Me.ShowIcon = False
             Me.ShowInTaskbar = False
+            ' The form is never shown, so its window is made here, on the message-loop thread.
+            Me.CreateHandle()
         End Sub
 
         Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
