@@ -9,7 +9,7 @@ Imports log4net
 
 ''' <summary>
 ''' Base for runners that load an add-in broker. Failures are reported to the job log under
-''' SE_SCRIPT_HOST with codes 905 to 907, matching the MC_ADDIN_ constants.
+''' SE_SCRIPT_HOST with the MC_ADDIN_ codes 905 to 907.
 ''' </summary>
 Public MustInherit Class AddinRunner
     Private ReadOnly log As ILog = LogManager.GetLogger(System.Reflection.MethodBase.GetCurrentMethod().DeclaringType)
@@ -62,17 +62,17 @@ Public MustInherit Class AddinRunner
         If ex Is Nothing Then
             ' This LogMessage is the module-level one, which writes through the module's session
             ' rather than this object's JobSupport field.
-            LogMessage(MessageTypeEnum.mtProgramError, 905, "The " & objectDescription & " could not be executed because a required software component is not configured correctly.", SE_SCRIPT_HOST)
+            LogMessage(MessageTypeEnum.mtProgramError, MC_ADDIN_LOAD_FAILURE, "The " & objectDescription & " could not be executed because a required software component is not configured correctly.", SE_SCRIPT_HOST)
         Else
-            LogMessage(MessageTypeEnum.mtProgramError, 905, "The " & objectDescription & " could not be executed because a required software component is not configured correctly. Additional information: " & ex.Message, SE_SCRIPT_HOST)
+            LogMessage(MessageTypeEnum.mtProgramError, MC_ADDIN_LOAD_FAILURE, "The " & objectDescription & " could not be executed because a required software component is not configured correctly. Additional information: " & ex.Message, SE_SCRIPT_HOST)
         End If
     End Sub
 
     Protected Sub LogNotInstalled()
-        LogMessage(MessageTypeEnum.mtProgramError, 906, "The " & objectDescription & " could not be executed because a required software component is not installed on this computer.", SE_SCRIPT_HOST)
+        LogMessage(MessageTypeEnum.mtProgramError, MC_ADDIN_NOT_INSTALLED, "The " & objectDescription & " could not be executed because a required software component is not installed on this computer.", SE_SCRIPT_HOST)
     End Sub
 
     Protected Sub LogNotLicensed()
-        LogMessage(MessageTypeEnum.mtProgramError, 907, "The " & objectDescription & " could not be executed because it is not licensed on this computer.", SE_SCRIPT_HOST)
+        LogMessage(MessageTypeEnum.mtProgramError, MC_ADDIN_NOT_LICENSED, "The " & objectDescription & " could not be executed because it is not licensed on this computer.", SE_SCRIPT_HOST)
     End Sub
 End Class

@@ -215,10 +215,10 @@ Module Module1
     End Sub
 
     ''' <summary>
-    ''' The default class 36 is SE_SCRIPT_HOST. Errors from the session are logged locally and
+    ''' The default class is SE_SCRIPT_HOST. Errors from the session are logged locally and
     ''' swallowed, so reporting a failure never raises a second one.
     ''' </summary>
-    Public Sub LogMessage(messageType As MessageTypeEnum, messageCode As Integer, message As String, Optional ByVal messageClass As Integer = 36)
+    Public Sub LogMessage(messageType As MessageTypeEnum, messageCode As Integer, message As String, Optional ByVal messageClass As Integer = SE_SCRIPT_HOST)
         If JobSupport Is Nothing Then Return
 
         Try

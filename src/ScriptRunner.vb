@@ -124,7 +124,7 @@ Public Class ScriptRunner
 
 		If Not File.Exists(options.ExternalDataFile) Then
 			log.Error("Specified external script file does not exist")
-			LogMessage(ArcanaDevelopment.adTempus.Client.MessageTypeEnum.mtError, 902, "The specified script file " & Chr(34) & options.ExternalDataFile & Chr(34) & " could not be found", 36)
+			LogMessage(ArcanaDevelopment.adTempus.Client.MessageTypeEnum.mtError, MC_EXTERNAL_SCRIPT_LOAD_FAILURE, "The specified script file " & Chr(34) & options.ExternalDataFile & Chr(34) & " could not be found", SE_SCRIPT_HOST)
 			Return False
 		End If
 
@@ -151,10 +151,10 @@ Public Class ScriptRunner
 		For Each msg As Message In results
 
 			If msg.MessageType = ArcanaDevelopment.ErrorHandling.MessageTypeEnum.mtWarning Then
-				If options.LogWarnings Then adtjobhost.Module1.LogMessage(ArcanaDevelopment.adTempus.Client.MessageTypeEnum.mtWarning, 100972, msg.Message, 36)
+				If options.LogWarnings Then adtjobhost.Module1.LogMessage(ArcanaDevelopment.adTempus.Client.MessageTypeEnum.mtWarning, 100972, msg.Message, SE_SCRIPT_HOST)
 				If log.IsDebugEnabled Then log.Debug("Warning: " & msg.Message)
 			Else
-				adtjobhost.Module1.LogMessage(ArcanaDevelopment.adTempus.Client.MessageTypeEnum.mtError, 100973, msg.Message, 36)
+				adtjobhost.Module1.LogMessage(ArcanaDevelopment.adTempus.Client.MessageTypeEnum.mtError, 100973, msg.Message, SE_SCRIPT_HOST)
 				If log.IsDebugEnabled Then log.Debug("Error:   " & msg.Message)
 			End If
 
@@ -188,7 +188,7 @@ Public Class ScriptRunner
 
 			ElseIf options.ObjectID.Length > 0 Then
 				If Not LoadScriptFromSession() Then
-					adtjobhost.Module1.LogMessage(ArcanaDevelopment.adTempus.Client.MessageTypeEnum.mtError, 903, "The script could not be executed due to an internal error.", 36)
+					adtjobhost.Module1.LogMessage(ArcanaDevelopment.adTempus.Client.MessageTypeEnum.mtError, MC_INTERNAL_SCRIPT_LOAD_FAILURE, "The script could not be executed due to an internal error.", SE_SCRIPT_HOST)
 					Return ExitCodesEnum.LoadError
 				End If
 
@@ -211,7 +211,7 @@ Public Class ScriptRunner
 			' the warning check runs.
 			If results.HighestSeverity >= ArcanaDevelopment.ErrorHandling.MessageTypeEnum.mtError Then
 				log.Info("Errors encountered during compilation; not running")
-				adtjobhost.Module1.LogMessage(ArcanaDevelopment.adTempus.Client.MessageTypeEnum.mtError, 100974, "Script not run due to compilation errors", 36)
+				adtjobhost.Module1.LogMessage(ArcanaDevelopment.adTempus.Client.MessageTypeEnum.mtError, 100974, "Script not run due to compilation errors", SE_SCRIPT_HOST)
 				Return ExitCodesEnum.ScriptValidationError
 			End If
 
@@ -220,7 +220,7 @@ Public Class ScriptRunner
 					log.Info("Warnings encountered during compilation; ignoring")
 				Else
 					log.Info("Warnings encountered during compilation; not running")
-					adtjobhost.Module1.LogMessage(ArcanaDevelopment.adTempus.Client.MessageTypeEnum.mtError, 100974, "Script not run due to compilation errors", 36)
+					adtjobhost.Module1.LogMessage(ArcanaDevelopment.adTempus.Client.MessageTypeEnum.mtError, 100974, "Script not run due to compilation errors", SE_SCRIPT_HOST)
 					Return ExitCodesEnum.ScriptValidationError
 				End If
 			End If
@@ -231,7 +231,7 @@ Public Class ScriptRunner
 				results = engine.Execute()
 			Catch ex As Exception
 				log.Warn("Could not run script", ex)
-				adtjobhost.Module1.LogMessage(ArcanaDevelopment.adTempus.Client.MessageTypeEnum.mtError, 100974, ex.Message, 36)
+				adtjobhost.Module1.LogMessage(ArcanaDevelopment.adTempus.Client.MessageTypeEnum.mtError, 100974, ex.Message, SE_SCRIPT_HOST)
 				Return ExitCodesEnum.ScriptExecutionError
 			End Try
 			LogResults(results)
@@ -239,7 +239,7 @@ Public Class ScriptRunner
 			If results.HighestSeverity < ArcanaDevelopment.ErrorHandling.MessageTypeEnum.mtError Then
 				log.Debug("Script result: " & engine.ScriptResult.ToString())
 				If options.LogResult Then
-					adtjobhost.Module1.LogMessage(ArcanaDevelopment.adTempus.Client.MessageTypeEnum.mtInfo, 100975, "Result from script: """ & engine.ScriptResult.ToString() & """", 36)
+					adtjobhost.Module1.LogMessage(ArcanaDevelopment.adTempus.Client.MessageTypeEnum.mtInfo, 100975, "Result from script: """ & engine.ScriptResult.ToString() & """", SE_SCRIPT_HOST)
 				End If
 				Return ExitCodesEnum.Success
 			Else

@@ -52,7 +52,7 @@ Public Class TaskRunner
 				task = CType(JobSupport.GetObject(options.ObjectID), ICustomTask)
 			Catch ex As Exception
 				log.Error("Failed to get object for ID " & options.ObjectID, ex)
-				Module1.LogMessage(ArcanaDevelopment.adTempus.Client.MessageTypeEnum.mtError, 904, "The task could not be executed due to an internal error.", 36)
+				Module1.LogMessage(ArcanaDevelopment.adTempus.Client.MessageTypeEnum.mtError, MC_OBJECT_LOAD_FAILURE, "The task could not be executed due to an internal error.", SE_SCRIPT_HOST)
 				Return ExitCodesEnum.LoadError
 			End Try
 
