@@ -13,8 +13,7 @@ Imports System.Threading
 <Assembly: log4net.Config.XmlConfigurator(Watch:=True)> 
 
 ''' <summary>
-''' Main returns this value as the process exit code. InternalError is
-''' &amp;HCA, which is 202.
+''' Main returns this value as the process exit code.
 ''' </summary>
 Public Enum ExitCodesEnum
     Success = 0
@@ -23,7 +22,7 @@ Public Enum ExitCodesEnum
     LoadError = 101
     CommandLineError = 201
     InvalidSyntax = CommandLineError
-    InternalError = &HCA
+    InternalError = 202
     UnhandledException = InternalError
 End Enum
 
