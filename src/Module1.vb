@@ -92,8 +92,8 @@ Module Module1
                 If Not LoadJobSupport() Then
                     Return CInt(ExitCodesEnum.UnhandledException)
                 End If
-                log.Debug("Job ID: " & CType(JobSupport.ApplicationIntegration, IApplicationIntegration).JobID)
-                log.Debug("Step Number: " & CType(JobSupport.ApplicationIntegration, IApplicationIntegration).StepNumber)
+                log.Debug("Job ID: " & JobSupport.ApplicationIntegration.JobID)
+                log.Debug("Step Number: " & JobSupport.ApplicationIntegration.StepNumber)
             End If
             ' Purging runs after the session loads but before the action. Its errors are only
             ' logged, so it never changes the exit code.

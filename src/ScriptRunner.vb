@@ -118,8 +118,6 @@ Public Class ScriptRunner
 	''' </summary>
 	Private Function LoadScriptFromExternalFile() As Boolean
 
-		Dim xmlDoc As New XmlDocument
-
 		If log.IsDebugEnabled Then log.Debug("Loading script from external script file """ & options.ExternalDataFile & """")
 
 		If Not File.Exists(options.ExternalDataFile) Then

@@ -60,8 +60,6 @@ Public Class TaskRunner
 			log.Debug("Task description: " & task.TaskDescription)
 			log.Debug("Task OID: " & task.OID)
 
-			Dim manager As New AddinManager
-
 			Dim addin As AddinBroker = LoadAddinBroker(task.CustomTaskTypeID)
 			' A Nothing broker gives LoadError.
 			If addin Is Nothing Then Return ExitCodesEnum.LoadError
@@ -77,7 +75,7 @@ Public Class TaskRunner
 			Dim taskDefinition As CustomTaskInstance
 
 			Try
-				taskDefinition = CType(taskAddin.CreateInstance(task.TaskDefinition), CustomTaskInstance)
+				taskDefinition = taskAddin.CreateInstance(task.TaskDefinition)
 			Catch ex As Exception
 				log.Error("Failed to create instance")
 				LogNotConfigured(ex)
