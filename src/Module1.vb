@@ -200,9 +200,9 @@ Module Module1
     End Function
 
     Private Sub RemoveLogFile()
-        For Each klass As log4net.Appender.IAppender In log.Logger.Repository.GetAppenders()
-            If TypeOf klass Is log4net.Appender.FileAppender Then
-                Dim fa As log4net.Appender.FileAppender = CType(klass, log4net.Appender.FileAppender)
+        For Each appender As log4net.Appender.IAppender In log.Logger.Repository.GetAppenders()
+            If TypeOf appender Is log4net.Appender.FileAppender Then
+                Dim fa As log4net.Appender.FileAppender = CType(appender, log4net.Appender.FileAppender)
                 ' Replaces the %processID placeholder in each file appender's path with the
                 ' process ID padded to five digits, so 412 becomes "00412". The last such path is
                 ' kept in logFileName.
