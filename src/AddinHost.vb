@@ -23,7 +23,7 @@ Public Class AddinHost
     Private addinReferencedObjects As New Dictionary(Of String, IADTIndependentObject)
 
     Public Sub New(ByVal support As IJobSupport, ByVal logMessageClass As Integer, ByVal references As IIndependentObjects)
-        MyBase.new()
+        MyBase.New()
         jobSupport = support
         ' Always replaces the default of 37, so every message logged through this context uses the
         ' class the caller passed in.
